@@ -142,12 +142,11 @@ Public Class Form1
 
     Private Sub Iniciar()
         Exhibe_Bds()
-        ' This is built once before the loop as "BK" plus the year, two-digit month and two-digit
-        ' day. A 028 row overwrites strFechaBk and strBKaaaammdd, and every later row keeps that
-        ' value.
-        strFechaBk = Today.Year & Format(Today.Month, "00") & Format(Today.Day, "00")
-        strBKaaaammdd = "BK" & strFechaBk & ".zip"
         For intI = 0 To davBds.Count - 1
+            ' Built for each row as "BK" plus the year, two-digit month and two-digit day, since a
+            ' 028 row overwrites strFechaBk and strBKaaaammdd with yesterday's name.
+            strFechaBk = Today.Year & Format(Today.Month, "00") & Format(Today.Day, "00")
+            strBKaaaammdd = "BK" & strFechaBk & ".zip"
             Try
                 ' Each column read is wrapped because Trim on a DBNull value throws; the catch
                 ' supplies the default.
@@ -204,12 +203,13 @@ Public Class Form1
             End Try
             strEmail1 = strInt
             If strCve = "028" Then
-                strCarpSis = strCarpRbd & "Pdv\"
+                ' The mail attaches yesterday's zip from where it lies.
+                strCarpSis = Mid(CurDir(), 1, 2) & "\BDrive\ZBack\"
                 strRuta = Mid(CurDir(), 1, 2) & "\Bdrive\Zback\"
                 datFec = Today.Date.AddDays(-1)
-                ' Month and day come from yesterday and the year from today, giving MMddyyyy
-                ' instead of the yyyyMMdd used elsewhere.
-                strFechaBk = Format(datFec.Month, "00") & Format(datFec.Day, "00") & Today.Year
+                ' Month, day and year all come from yesterday, giving MMddyyyy instead of the
+                ' yyyyMMdd used elsewhere.
+                strFechaBk = Format(datFec.Month, "00") & Format(datFec.Day, "00") & datFec.Year
                 strBKaaaammdd = "BK" & strFechaBk & ".zip"
                 ' Row 028 opens no database. Proceso_respaldar only copies, mails and prunes an
                 ' existing zip from \Bdrive\Zback.
