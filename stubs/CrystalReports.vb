@@ -25,7 +25,7 @@ Namespace CrystalDecisions.Windows.Forms
     Public Class CrystalReportViewer
         Inherits UserControl
         Private ReadOnly lblParametros As New Label With {.Dock = DockStyle.Top, .Name = "lblParametros"}
-        Private ReadOnly grdDatos As New DataGridView With {.Dock = DockStyle.Fill, .Name = "grdDatos", .ReadOnly = True}
+        Private ReadOnly grdDatos As New DataGridView With {.Dock = DockStyle.Fill, .Name = "grdDatos", .ReadOnly = True, .AllowUserToAddRows = False}
         Private objReporte As Object
 
         Public Property ActiveViewIndex As Integer

@@ -347,7 +347,9 @@ Module SqlServer
                 Case &H26, &H6F, &H68
                     Dim n As Integer = d(p + 2)
                     If n = 8 AndAlso bytTipo = &H6F Then
-                        v = datBase.AddDays(BitConverter.ToInt32(d, p + 3)).AddMilliseconds(BitConverter.ToUInt32(d, p + 7) / 0.3).ToString("yyyy-MM-dd HH:mm:ss.fff")
+                        ' Stored as text that sorts as the dates do.
+                        Dim f As Date = datBase.AddDays(BitConverter.ToInt32(d, p + 3)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(d, p + 7) / 0.3))
+                        v = f.ToString(If(f.Millisecond = 0, "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd HH:mm:ss.fff"))
                     ElseIf n > 0 Then
                         v = If(n = 8, BitConverter.ToInt64(d, p + 3), If(n = 4, BitConverter.ToInt32(d, p + 3), If(n = 2, BitConverter.ToInt16(d, p + 3), CLng(d(p + 3)))))
                     End If
