@@ -1,0 +1,2 @@
+CREATE TABLE Ejemplo (Ejemplo_Cve int, Ejemplo_Nom varchar(50));
+INSERT INTO Ejemplo VALUES (1, 'Ejemplo');
