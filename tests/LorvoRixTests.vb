@@ -45,6 +45,10 @@ Public Class LorvoRixTests
         tmr.Dispose()
     End Sub
 
+    Private Function Columna(ByVal frm As Form, ByVal strColumna As String) As IEnumerable(Of String)
+        Return CType(Control(frm, "grdDatos"), DataGridView).Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells(strColumna).Value))
+    End Function
+
     Private Function Auditoria() As DataRow()
         Return Consultar(intPuerto, "BDSeg", "SELECT SegReg_Usu, SegReg_Nom, SegReg_Tip, SegReg_Act FROM SegReg WHERE SegReg_Usu = '7'").Select()
     End Function
@@ -95,8 +99,7 @@ Public Class LorvoRixTests
     Public Sub L4_Reporte_de_seguridad_del_rango_de_fechas()
         Using frm As Form = Crear_Forma({"7", "Prueba", "seguridad", "2020-01-01", "2020-01-31"})
             frm.Show()
-            Dim grd As DataGridView = CType(Control(frm, "grdDatos"), DataGridView)
-            Assert.Equal({"Inicio", "Fin"}, grd.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("SegReg_Act").Value)))
+            Assert.Equal({"Inicio", "Fin"}, Columna(frm, "SegReg_Act"))
             Assert.Contains("NombreEmpresa: Empresa Prueba", Control(frm, "lblParametros").Text)
             Assert.Contains("RangoFechas: Del 01/01/2020 al 31/01/2020", Control(frm, "lblParametros").Text)
         End Using
@@ -106,8 +109,7 @@ Public Class LorvoRixTests
     Public Sub L5_Reporte_de_usuarios()
         Using frm As Form = Crear_Forma({"7", "Prueba", "usuarios"})
             frm.Show()
-            Dim grd As DataGridView = CType(Control(frm, "grdDatos"), DataGridView)
-            Assert.Equal({"Ana", "Luis"}, grd.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("SegUsu_Nom").Value)))
+            Assert.Equal({"Ana", "Luis"}, Columna(frm, "SegUsu_Nom"))
             Assert.Contains("NombreEmpresa: Empresa Prueba", Control(frm, "lblParametros").Text)
         End Using
     End Sub

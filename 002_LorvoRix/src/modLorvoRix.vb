@@ -27,8 +27,10 @@ Public Module modLorvoRix
             Case "seguridad"
                 modFechas = ""
                 If args.Length > 4 Then
-                    modFechas = "Del " & Format(Date.Parse(args(3)), "dd/MM/yyyy") & " al " & Format(Date.Parse(args(4)), "dd/MM/yyyy")
-                    Leer_Reporte("SELECT * FROM SegReg WHERE SegReg_Fec >= @Ini AND SegReg_Fec < @Fin ORDER BY SegReg_Fec", Date.Parse(args(3)), Date.Parse(args(4)).AddDays(1))
+                    Dim datIni As Date = Date.Parse(args(3))
+                    Dim datFin As Date = Date.Parse(args(4))
+                    modFechas = "Del " & Format(datIni, "dd/MM/yyyy") & " al " & Format(datFin, "dd/MM/yyyy")
+                    Leer_Reporte("SELECT * FROM SegReg WHERE SegReg_Fec >= @Ini AND SegReg_Fec < @Fin ORDER BY SegReg_Fec", datIni, datFin.AddDays(1))
                 Else
                     Leer_Reporte("SELECT * FROM SegReg ORDER BY SegReg_Fec")
                 End If

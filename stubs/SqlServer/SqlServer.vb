@@ -188,6 +188,11 @@ Module SqlServer
         Return dicCatalogo(strBd)
     End Function
 
+    ''' <summary>A catalog entry whose files lie in the data folder.</summary>
+    Private Function Entrada(ByVal strBd As String, ByVal strLogicoDatos As String, ByVal strLogicoLog As String) As String()
+        Return {strBd, Path.Combine(strCarpeta, strBd & ".mdf"), Path.Combine(strCarpeta, strBd & "_log.ldf"), strLogicoDatos, strLogicoLog}
+    End Function
+
     Private Function Ruta(ByVal strRuta As String) As String
         Return strRuta.Replace("\", "/")
     End Function
@@ -422,7 +427,7 @@ Module SqlServer
                 If m.Success Then
                     Dim strBd As String = m.Groups(1).Value
                     If dicCatalogo.ContainsKey(strBd) Then Throw New ErrorSql(1801, "Database '" & strBd & "' already exists. Choose a different database name.")
-                    Dim campos As String() = {strBd, Path.Combine(strCarpeta, strBd & ".mdf"), Path.Combine(strCarpeta, strBd & "_log.ldf"), strBd, strBd & "_log"}
+                    Dim campos As String() = Entrada(strBd, strBd, strBd & "_log")
                     File.WriteAllBytes(campos(1), New Byte() {})
                     File.WriteAllBytes(campos(2), New Byte() {})
                     dicCatalogo(strBd) = campos
@@ -452,7 +457,7 @@ Module SqlServer
     Private Sub Restaurar(ByVal strBd As String, ByVal strOrigen As String, ByVal movidos As MatchCollection)
         If Not File.Exists(strOrigen) Then Throw New ErrorSql(3201, "Cannot open backup device '" & strOrigen & "'. Operating system error 2(The system cannot find the file specified.).")
         Using zip As ZipArchive = ZipFile.OpenRead(strOrigen)
-            Dim campos As String() = {strBd, Path.Combine(strCarpeta, strBd & ".mdf"), Path.Combine(strCarpeta, strBd & "_log.ldf"), zip.Entries(0).Name, zip.Entries(1).Name}
+            Dim campos As String() = Entrada(strBd, zip.Entries(0).Name, zip.Entries(1).Name)
             For Each mov As Match In movidos
                 Dim i As Integer = Array.IndexOf(campos, mov.Groups(1).Value, 3)
                 If i < 0 Then Throw New ErrorSql(3234, "Logical file '" & mov.Groups(1).Value & "' is not part of database '" & strBd & "'. Use RESTORE FILELISTONLY to list the logical file names.")
