@@ -14,6 +14,11 @@ Namespace CrystalDecisions.CrystalReports.Engine
         Public Sub SetParameterValue(ByVal strNombre As String, ByVal objValor As Object)
             Parametros(strNombre) = objValor
         End Sub
+
+        Public Sub Close()
+            Tabla = Nothing
+            Parametros.Clear()
+        End Sub
     End Class
 
     Public Class ReportClass

@@ -8,6 +8,12 @@ Namespace Microsoft.Win32.TaskScheduler
     End Enum
 
     Public Class TaskService
+        Implements IDisposable
+
+        ''' <summary>Files hold the tasks, so there is no service connection to release.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+
         Public ReadOnly Property RootFolder As TaskFolder
             Get
                 Return New TaskFolder()

@@ -40,8 +40,9 @@ Public Class TpRbdBakConexionTests
 End Class
 
 ''' <summary>
-''' One run of Tp_RbdBak.exe 1 over four vwBak rows: 028 first, a yearly row (013) with a share
-''' and a mail address, a row whose database the server lacks (004), and a fixed row (001).
+''' One run of Tp_RbdBak.exe 1 over five vwBak rows: 028 first, a yearly row (013) with a share
+''' and a mail address, a row whose database the server lacks (004), a fixed row (001), and a row
+''' (017) whose license names no database, so the logical-file rename fails.
 ''' </summary>
 Public Class Respaldo
     Implements IDisposable
@@ -73,8 +74,9 @@ Public Class Respaldo
             "INSERT INTO BakBak VALUES ('028', 'L', NULL, 'Pdv', NULL, NULL, '\\TESTPC', 'admin@example.com', NULL);" &
             "INSERT INTO BakBak VALUES ('013', 'L', NULL, 'Contabilidad', '" & strBdAnual & "', " & strSvr & ", '\\TESTPC\Suc', 'admin@example.com', NULL);" &
             "INSERT INTO BakBak VALUES ('004', 'L', NULL, 'Autos', 'BDAut', " & strSvr & ", NULL, NULL, NULL);" &
-            "INSERT INTO BakBak VALUES ('001', 'L', NULL, 'Activos', 'BDAct_L', " & strSvr & ", NULL, NULL, NULL);",
-            strBdAnual & "=CREATE TABLE Poliza (Poliza_Cve int);", "BDAct_L=CREATE TABLE Activo (Activo_Cve int);")
+            "INSERT INTO BakBak VALUES ('001', 'L', NULL, 'Activos', 'BDAct_L', " & strSvr & ", NULL, NULL, NULL);" &
+            "INSERT INTO BakBak VALUES ('017', 'M', NULL, 'Dotacion', 'BDDot_L', " & strSvr & ", NULL, NULL, NULL);",
+            strBdAnual & "=CREATE TABLE Poliza (Poliza_Cve int);", "BDAct_L=CREATE TABLE Activo (Activo_Cve int);", "BDDot_L=CREATE TABLE Dotacion (Dotacion_Cve int);")
         Escribir_Llave(Unidad, intPuerto, "secreto")
         Ejecutar_TpRbdBak(Unidad)
         datBak = Consultar(intPuerto, "BDBak", "SELECT BakBak_Cve, BakBak_StaRes FROM BakBak")
@@ -110,9 +112,15 @@ Public Class TpRbdBakRespaldoTests
     End Sub
 
     <Fact>
-    Public Sub T2_Fila_sin_base_no_deja_zip_y_sigue_la_siguiente()
+    Public Sub T2_Fila_sin_base_registra_el_error_no_deja_zip_y_sigue_la_siguiente()
+        Assert.Equal(1, Lineas_Bitacora(Respaldo.Unidad, "Iniciar - 004 BDAut - "))
         Assert.False(Directory.Exists(Respaldo.Unidad & "/SierraBDRbd/Aut"))
         Assert.True(File.Exists(Respaldo.Unidad & "/SierraBDRbd/Act/" & r.strHoy))
+    End Sub
+
+    <Fact>
+    Public Sub T2_Si_falla_el_renombre_la_fila_no_queda_marcada()
+        Assert.Empty(r.datBak.Select("BakBak_Cve = '017' AND BakBak_StaRes = '1'"))
     End Sub
 
     <Fact>

@@ -226,6 +226,8 @@ Public Class Form1
                     cnnBDBak.Close()
                     cnnBDBak.Dispose()
                 Catch excep As Exception
+                    strMsgLog = "Iniciar - " & strCve & " " & strBd & " - " & excep.Message.ToString
+                    Grabar_RbdLog()
                 Finally
                     cnnBDBak.Close()
                     cnnBDBak.Dispose()
@@ -549,10 +551,10 @@ Public Class Form1
         Finally
             cmdDatos.Dispose()
         End Try
-        ' The flag is set to 1 whether or not the rename succeeded, so later runs skip the rename
-        ' for this row.
+        ' The flag is set to 1 only when the rename succeeded, so a failed rename is retried on
+        ' the next run.
         strPrm = "UPDATE BakBak SET BakBak_StaRes = " & PreparaStr("1") & " WHERE BakBak_Cve = " & PreparaStr(strCve)
-        Actualizar_Bak()
+        If bolCierreDia Then Actualizar_Bak()
 
     End Sub
     Private Sub Actualizar_Bak()
@@ -591,6 +593,7 @@ Public Class Form1
 
         Try
             bolInter = False
+            bolEmail = False
             ' intSsl is Boolean, so any nonzero number becomes True. Case 0 matches False and Case
             ' NoAutentica matches True, so "0" gives bolSsl True and any other number gives False.
             ' A non-numeric value throws here and is logged under "mSegSmtp".
@@ -649,6 +652,8 @@ Public Class Form1
                         Grabar_RbdLog()
                     End Try
                 End If
+                mail.Dispose()
+                SmtpServer.Dispose()
             Catch excep As Exception
                 strMsgLog = "Enviar_Email - Attachments.Add(strAdj) - " & excep.ToString
                 Grabar_RbdLog()
@@ -702,7 +707,7 @@ Public Class Form1
             ' Appends to \SierraDocs\Bitacora_Rbd.log on the current drive. Any write failure is
             ' ignored, so a missing folder loses the message.
             ArcSal = My.Computer.FileSystem.OpenTextFileWriter(Mid(CurDir(), 1, 2) & "\SierraDocs\Bitacora_Rbd.log", True)
-            ArcSal.WriteLine(Format(Now, "dd-MMM-yyyy  HH:mm:ss  ").ToUpper & strMsgLog, False)
+            ArcSal.WriteLine(Format(Now, "dd-MMM-yyyy  HH:mm:ss  ").ToUpper & strMsgLog)
             ArcSal.Close()
         Catch excep As Exception
         End Try

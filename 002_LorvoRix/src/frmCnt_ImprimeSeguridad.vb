@@ -20,7 +20,7 @@ Public Class frmCnt_ImprimeSeguridad
         Cursor.Current = Cursors.Default
     End Sub
     Private Sub frmCnt_ImprimeSeguridad_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
-
+        cyrReporte.Close()
     End Sub
 
     Private Sub ExhibeReporte()

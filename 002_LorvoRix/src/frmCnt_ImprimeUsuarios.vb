@@ -20,7 +20,7 @@ Public Class frmCnt_ImprimeUsuarios
         Cursor.Current = Cursors.Default
     End Sub
     Private Sub frmCer_ImprimeUsuarios_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
-
+        cyrReporte.Close()
     End Sub
 
     Private Sub ExhibeReporte()

@@ -37,7 +37,7 @@ Public Class frmRbd_ProgBak
 
     Private Sub btnBorTareaProg_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBorTareaProg.Click
 
-        Dim svc As TaskService
+        Dim svc As TaskService = Nothing
 
         Try
             svc = New TaskService
@@ -48,6 +48,8 @@ Public Class frmRbd_ProgBak
         Catch err As Exception
             Beep()
             Return
+        Finally
+            If svc IsNot Nothing Then svc.Dispose()
         End Try
 
         ' Reached only after a successful delete. A failed delete only beeps and records nothing.
@@ -63,7 +65,7 @@ Public Class frmRbd_ProgBak
 
         Dim tareaDiaria As DailyTrigger
         Dim nvaTarea As TaskDefinition
-        Dim svc As TaskService
+        Dim svc As TaskService = Nothing
 
         Try
             svc = New TaskService
@@ -108,6 +110,8 @@ Public Class frmRbd_ProgBak
         Catch err As Exception
             MsgBox(err.Message)
             Exit Sub
+        Finally
+            If svc IsNot Nothing Then svc.Dispose()
         End Try
 
         ' Reached only after a successful registration, because a failure leaves through Exit Sub
@@ -135,6 +139,7 @@ Public Class frmRbd_ProgBak
                 strMsg = Mid(tarea.Definition.Triggers(0).ToString, 4, 5)
             End If
         Next
+        ts.Dispose()
 
         ' An empty strMsg means no task with this name exists in the root folder.
         Select Case strMsg
