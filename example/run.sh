@@ -12,19 +12,19 @@ trap 'kill $(jobs -p) 2>/dev/null' EXIT
 rm -rf $datos && mkdir -p $datos /c/SierraDocs /c/BDrive/ZBack /c/Soluciones
 sed "s/ANO/$(date +%Y)/g" $raiz/example/BDBak.sql > $datos.sql
 dotnet $raiz/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll 1433 $datos secreto \
-  BDBak=$raiz/001_TpRbdBak/src/BDBak.sql BDBak=$datos.sql BDSeg=$raiz/002_LorvoRix/src/BDSeg.sql BDSeg=$raiz/example/BDSeg.sql \
+  BDBak=$raiz/Tp_RbdBak/BDBak.sql BDBak=$datos.sql BDSeg=$raiz/LorvoRix/BDSeg.sql BDSeg=$raiz/example/BDSeg.sql \
   BDAct_EJ=$raiz/example/BDEjemplo.sql BDCnt_EJ_$(date +%Y)=$raiz/example/BDEjemplo.sql key=/c/WinLic/LicSvr.key > $datos.log 2>&1 &
 sleep 3
 cd /c/Soluciones
 if [ "$1" = backup ]; then
   python3 -m zipfile -c /c/BDrive/ZBack/BK$(date -d yesterday +%m%d%Y).zip $raiz/example/BDEjemplo.sql
   python3 -u -W ignore -m smtpd -n -c DebuggingServer 127.0.0.1:2525 > /tmp/smtp-ejemplo.log &
-  $pantalla mono $raiz/001_TpRbdBak/src/bin/Debug/net48/Tp_RbdBak.exe 1
+  $pantalla mono $raiz/Tp_RbdBak/bin/Debug/net48/Tp_RbdBak.exe 1
   sleep 1
   echo "== /c/SierraDocs/Bitacora_Rbd.log"; cat /c/SierraDocs/Bitacora_Rbd.log 2>/dev/null || true
   echo "== zips"; find /c/SierraBDRbd /PC -name '*.zip' 2>/dev/null
   echo "== mail (/tmp/smtp-ejemplo.log)"; grep -E "^b'(To|Cc|Subject):|filename=" /tmp/smtp-ejemplo.log
 else
   shift
-  $pantalla mono $raiz/002_LorvoRix/src/bin/Debug/net48/LorvoRix.exe 1 Administrador "$@"
+  $pantalla mono $raiz/LorvoRix/bin/Debug/net48/LorvoRix.exe 1 Administrador "$@"
 fi

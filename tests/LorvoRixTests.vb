@@ -11,7 +11,7 @@ Public Class LorvoRixTests
 
     Public Sub New()
         Preparar_Unidad(Unidad)
-        svr = Iniciar_SqlServer(intPuerto, "BDSeg=" & strRaiz & "/002_LorvoRix/src/BDSeg.sql", "BDBak=" & strRaiz & "/001_TpRbdBak/src/BDBak.sql",
+        svr = Iniciar_SqlServer(intPuerto, "BDSeg=" & strRaiz & "/LorvoRix/BDSeg.sql", "BDBak=" & strRaiz & "/Tp_RbdBak/BDBak.sql",
             "BDBak=INSERT INTO BakPrm (BakPrm_Cve, BakPrm_Emp) VALUES ('0001', 'Empresa Prueba');",
             "BDSeg=INSERT INTO SegUsu VALUES ('1', 'Ana'); INSERT INTO SegUsu VALUES ('2', 'Luis');" &
             "INSERT INTO SegReg VALUES ('1', 'Ana', 'A', 'Antes', '2019-12-31 23:59:00'); INSERT INTO SegReg VALUES ('1', 'Ana', 'A', 'Inicio', '2020-01-01 00:00:00');" &

@@ -9,7 +9,7 @@ Public Class TpRbdBakConexionTests
 
     Public Sub New()
         Preparar_Unidad(Unidad)
-        svr = Iniciar_SqlServer(intPuerto, "BDBak=" & strRaiz & "/001_TpRbdBak/src/BDBak.sql",
+        svr = Iniciar_SqlServer(intPuerto, "BDBak=" & strRaiz & "/Tp_RbdBak/BDBak.sql",
                                 "BDBak=INSERT INTO BakPrm (BakPrm_Cve, BakPrm_DiasBak) VALUES ('0001', 7);")
     End Sub
 
@@ -68,7 +68,7 @@ Public Class Respaldo
         Dim intSmtp As Integer = Puerto_Libre()
         Dim smtp As Process = Iniciar("python3", "-u -W ignore -m smtpd -n -c DebuggingServer 127.0.0.1:" & intSmtp)
         Dim strSvr As String = "'127.0.0.1," & intPuerto & "'"
-        svr = Iniciar_SqlServer(intPuerto, "BDBak=" & strRaiz & "/001_TpRbdBak/src/BDBak.sql",
+        svr = Iniciar_SqlServer(intPuerto, "BDBak=" & strRaiz & "/Tp_RbdBak/BDBak.sql",
             "BDBak=INSERT INTO BakPrm (BakPrm_Cve, BakPrm_DiasBak, BakPrm_SvrSmtp, BakPrm_SegSmtp, BakPrm_PtoSmtp, BakPrm_DeEmi, BakPrm_PswEmi, BakPrm_AsuEmi, BakPrm_MsgEmi, BakPrm_Copia)" &
             " VALUES ('0001', 7, '127.0.0.1', '1', '" & intSmtp & "', 'bak@example.com', 'x', 'Asunto', 'Mensaje', 'copia@example.com');" &
             "INSERT INTO BakBak VALUES ('028', 'L', NULL, 'Pdv', NULL, NULL, '\\TESTPC', 'admin@example.com', NULL);" &
