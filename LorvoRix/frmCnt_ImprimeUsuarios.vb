@@ -14,12 +14,12 @@ Public Class frmCnt_ImprimeUsuarios
 
     End Sub
 
-    Private Sub frmCer_ImprimeUsuarios_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmCnt_ImprimeUsuarios_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Cursor.Current = Cursors.WaitCursor
         ExhibeReporte()
         Cursor.Current = Cursors.Default
     End Sub
-    Private Sub frmCer_ImprimeUsuarios_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
+    Private Sub frmCnt_ImprimeUsuarios_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
         cyrReporte.Close()
     End Sub
 

@@ -3,12 +3,12 @@ Imports Microsoft.Win32.TaskScheduler
 Public Class frmRbd_ProgBak
     Dim strPf As String
     Dim strMsg As String
-    Dim strDirPdv As String = "\Soluciones Vertice\Respaldos BD\"
+    Dim strDirRbd As String = "\Soluciones Vertice\Respaldos BD\"
     Dim strTareaProg As String = "Respaldar Bases de datos Vertice"
     Dim strHor As String
     Dim strMin As String
 
-    Private Sub frmPdv_ProgAudVta_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmRbd_ProgBak_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         strPf = Environment.GetEnvironmentVariable("processor_architecture")
         ' On AMD64 the executable is looked up under Program Files (x86).
@@ -84,7 +84,7 @@ Public Class frmRbd_ProgBak
             nvaTarea.Triggers.Add(tareaDiaria)
 
             ' Accion para ejecutar tarea
-            nvaTarea.Actions.Add(New ExecAction(strPf & strDirPdv & "Tp_RbdBak.exe", "1", strPf & strDirPdv))
+            nvaTarea.Actions.Add(New ExecAction(strPf & strDirRbd & "Tp_RbdBak.exe", "1", strPf & strDirRbd))
 
             nvaTarea.Settings.Enabled = True
             nvaTarea.Settings.WakeToRun = True

@@ -905,14 +905,14 @@ Public Class Form1
         Return ""
     End Function
     Private Sub Borrar_BakAnt()
-        Dim strFecha As Date
+        Dim datFecha As Date
         Try
             Dim files As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(Mid(CurDir(), 1, 2) & "\SierraBDRbd\" & strSft, FileIO.SearchOption.SearchTopLevelOnly, "*.zip")
             For Each strFile As String In files
-                strFecha = FileDateTime(strFile)
+                datFecha = FileDateTime(strFile)
                 ' DateDiff by day counts calendar-day boundaries from the last-write time. With
                 ' intDiasBak 7, a zip 8 days old is deleted and one 7 days old is kept.
-                intDias = DateDiff(DateInterval.Day, strFecha, Now)
+                intDias = DateDiff(DateInterval.Day, datFecha, Now)
                 If intDias > intDiasBak Then
                     Try
                         File.Delete(strFile)
@@ -924,7 +924,7 @@ Public Class Form1
         End Try
     End Sub
     Private Sub Borrar_BakAntRed()
-        Dim strFecha As Date
+        Dim datFecha As Date
         If strCarp = "" Then
             ' The caller must set strSisX first: Crear_respaldo derives it from strSft, and row
             ' 028 sets "Pdv".
@@ -935,8 +935,8 @@ Public Class Form1
         Try
             Dim files As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(strRut, FileIO.SearchOption.SearchTopLevelOnly, "*.zip")
             For Each strFile As String In files
-                strFecha = FileDateTime(strFile)
-                intDias = DateDiff(DateInterval.Day, strFecha, Now)
+                datFecha = FileDateTime(strFile)
+                intDias = DateDiff(DateInterval.Day, datFecha, Now)
                 If intDias > intDiasBak Then
                     Try
                         File.Delete(strFile)
