@@ -23,7 +23,7 @@ Public Class clsRegistroSeguridad
                 cmdSeg.ExecuteNonQuery()
             End Using
         Catch excep As Exception
-            MessageBox.Show(excep.Message.ToString, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show(excep.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 End Class

@@ -132,7 +132,7 @@ Public Class frmRbd_ProgBak
         strMsg = ""
 
         For Each tarea As Task In tf.Tasks
-            If tarea.Name.ToString = strTareaProg Then
+            If tarea.Name = strTareaProg Then
                 ' Keeps characters 4 to 8 of the first trigger's text as the shown time. This
                 ' assumes the text has HH:mm there, for example "07:00". A different text layout
                 ' shows the wrong slice. If several tasks match, the last one wins.

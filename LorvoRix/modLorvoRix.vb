@@ -66,7 +66,7 @@ Public Module modLorvoRix
                 modNombreEmpresa = Convert.ToString(cmdPrm.ExecuteScalar())
             End Using
         Catch excep As Exception
-            MessageBox.Show(excep.Message.ToString, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show(excep.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 End Module

@@ -191,8 +191,8 @@ Public Class Form1
                 ' the machine and index 3 the folder. With only "\\PC", index 3 throws, strCarp
                 ' stays empty, and strPc is already set.
                 Dim words As String() = Split(strRed, "\")
-                strPc = words(2).ToString.Trim()
-                strCarp = words(3).ToString.Trim()
+                strPc = words(2).Trim()
+                strCarp = words(3).Trim()
             Catch excep As Exception
                 strCarp = ""
             End Try
@@ -226,7 +226,7 @@ Public Class Form1
                     cnnBDBak.Close()
                     cnnBDBak.Dispose()
                 Catch excep As Exception
-                    strMsgLog = "Iniciar - " & strCve & " " & strBd & " - " & excep.Message.ToString
+                    strMsgLog = "Iniciar - " & strCve & " " & strBd & " - " & excep.Message
                     Grabar_RbdLog()
                 Finally
                     cnnBDBak.Close()
@@ -428,8 +428,8 @@ Public Class Form1
     End Sub
     Private Sub Crear_respaldo()
         If strStaAct <> "1" Then Verifica_BdSql()
-        strFecBak = strBd & "" & strFechaBk & ".bak"
-        strBDFec = strBd & "" & strFechaBk
+        strFecBak = strBd & strFechaBk & ".bak"
+        strBDFec = strBd & strFechaBk
         strCarpSis = strCarpRbd & strSft
         ' COPY_ONLY keeps this backup out of the regular backup sequence. ExecuteNonQuery reads
         ' the FILELISTONLY result and discards it.
@@ -512,7 +512,7 @@ Public Class Form1
         Borrar_BakAnt()
         Borrar_Zzz()
         If strRed <> "" Then
-            strSisX = Replace(strSft, "\", "", 1, -1)
+            strSisX = Replace(strSft, "\", "")
             If strCarp = "" Then
                 strPath = "\\" & strPc & "\c\SierraBDRbd\" & strSisX
             Else
@@ -545,7 +545,7 @@ Public Class Form1
 
             bolCierreDia = True
         Catch excep As Exception
-            strMsgLog = "Verifica_BdSql - " & strError & excep.Message.ToString
+            strMsgLog = "Verifica_BdSql - " & strError & excep.Message
             Grabar_RbdLog()
             bolCierreDia = False
         Finally
@@ -565,7 +565,7 @@ Public Class Form1
             strDatos = strPrm
             Actualiza_datos()
         Catch excep As Exception
-            MessageBox.Show(excep.Message.ToString, "Status", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show(excep.Message, "Status", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             dapPrm.Dispose()
         End Try
@@ -577,7 +577,7 @@ Public Class Form1
             cmdDatos = New SqlCommand(strDatos, cnnBDPrm)
             cmdDatos.ExecuteNonQuery()
         Catch excep As Exception
-            MessageBox.Show(excep.Message.ToString, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show(excep.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             cmdDatos.Dispose()
             cnnBDPrm.Close()
@@ -677,7 +677,7 @@ Public Class Form1
 
             bolCierreDia = True
         Catch excep As Exception
-            strMsgLog = "Separar_BD - " & strCve & " " & strBd & " - " & excep.Message.ToString
+            strMsgLog = "Separar_BD - " & strCve & " " & strBd & " - " & excep.Message
             Grabar_RbdLog()
             bolCierreDia = False
         Finally
@@ -694,7 +694,7 @@ Public Class Form1
 
             bolCierreDia = True
         Catch excep As Exception
-            strMsgLog = "Ejecutar_Comando - " & strError & excep.Message.ToString
+            strMsgLog = "Ejecutar_Comando - " & strError & excep.Message
             Grabar_RbdLog()
             bolCierreDia = False
         Finally
@@ -741,7 +741,7 @@ Public Class Form1
                 davBds = dasBds.Tables("tabBds").DefaultView
             End If
         Catch excep As Exception
-            MessageBox.Show(excep.Message.ToString)
+            MessageBox.Show(excep.Message)
         Finally
             dapBds.Dispose()
             dasBds.Dispose()
@@ -836,7 +836,7 @@ Public Class Form1
                 End If
             End If
         Catch excep As Exception
-            MessageBox.Show(excep.Message.ToString, "Status", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show(excep.Message, "Status", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             cmdBak.Dispose()
             dapBak.Dispose()
@@ -891,7 +891,7 @@ Public Class Form1
 
                 Return ""
             Catch ex As Exception
-                strMsgLog = "PruebaConexion_BDBak - " & strSvrSql & " " & ex.Message.ToString
+                strMsgLog = "PruebaConexion_BDBak - " & strSvrSql & " " & ex.Message
                 Grabar_RbdLog()
                 Return ex.Message
 
