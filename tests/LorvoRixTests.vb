@@ -54,7 +54,7 @@ Public Class LorvoRixTests
     End Function
 
     <Fact>
-    Public Sub L1_Sin_tarea_muestra_no_programados()
+    Public Sub Sin_tarea_muestra_no_programados()
         Using frm As Form = Crear_Forma({"7", "Prueba"})
             frm.Show()
             Assert.Equal("NO  PROGRAMADOS", Control(frm, "lblMsg").Text)
@@ -63,7 +63,7 @@ Public Class LorvoRixTests
     End Sub
 
     <Fact>
-    Public Sub L2_L3_Grabar_y_eliminar_la_tarea_con_auditoria()
+    Public Sub Grabar_y_eliminar_la_tarea_con_auditoria()
         Using frm As Form = Crear_Forma({"7", "Prueba"})
             frm.Show()
             Clic(frm, "btnTareaProg")
@@ -86,7 +86,7 @@ Public Class LorvoRixTests
     End Sub
 
     <Fact>
-    Public Sub L3_Eliminar_sin_tarea_no_registra()
+    Public Sub Eliminar_sin_tarea_no_registra()
         Using frm As Form = Crear_Forma({"7", "Prueba"})
             frm.Show()
             Clic(frm, "btnBorTareaProg")
@@ -96,7 +96,7 @@ Public Class LorvoRixTests
     End Sub
 
     <Fact>
-    Public Sub L4_Reporte_de_seguridad_del_rango_de_fechas()
+    Public Sub Reporte_de_seguridad_del_rango_de_fechas()
         Using frm As Form = Crear_Forma({"7", "Prueba", "seguridad", "2020-01-01", "2020-01-31"})
             frm.Show()
             Assert.Equal({"Inicio", "Fin"}, Columna(frm, "SegReg_Act"))
@@ -106,7 +106,7 @@ Public Class LorvoRixTests
     End Sub
 
     <Fact>
-    Public Sub L5_Reporte_de_usuarios()
+    Public Sub Reporte_de_usuarios()
         Using frm As Form = Crear_Forma({"7", "Prueba", "usuarios"})
             frm.Show()
             Assert.Equal({"Ana", "Luis"}, Columna(frm, "SegUsu_Nom"))

@@ -1,6 +1,6 @@
 Imports System.IO.Compression
 
-''' <summary>T1: the connection test that Form1_Load runs before any backup.</summary>
+''' <summary>The connection test that Form1_Load runs before any backup.</summary>
 Public Class TpRbdBakConexionTests
     Implements IDisposable
     Private Const Unidad As String = "/u"
@@ -18,14 +18,14 @@ Public Class TpRbdBakConexionTests
     End Sub
 
     <Fact>
-    Public Sub T1_Con_la_llave_conecta_y_no_registra_nada()
+    Public Sub Con_la_llave_conecta_y_no_registra_nada()
         Escribir_Llave(Unidad, intPuerto, "secreto")
         Ejecutar_TpRbdBak(Unidad)
         Assert.Equal(0, Lineas_Bitacora(Unidad, ""))
     End Sub
 
     <Fact>
-    Public Sub T1_Clave_erronea_registra_el_fallo_y_no_respalda()
+    Public Sub Clave_erronea_registra_el_fallo_y_no_respalda()
         Escribir_Llave(Unidad, intPuerto, "otra")
         Ejecutar_TpRbdBak(Unidad)
         Assert.Equal(1, Lineas_Bitacora(Unidad, "PruebaConexion_BDBak - "))
@@ -33,7 +33,7 @@ Public Class TpRbdBakConexionTests
     End Sub
 
     <Fact>
-    Public Sub T1_Sin_llave_registra_el_fallo()
+    Public Sub Sin_llave_registra_el_fallo()
         Ejecutar_TpRbdBak(Unidad)
         Assert.Equal(1, Lineas_Bitacora(Unidad, "PruebaConexion_BDBak - "))
     End Sub
@@ -104,7 +104,7 @@ Public Class TpRbdBakRespaldoTests
     End Sub
 
     <Fact>
-    Public Sub T2_Respalda_filas_anual_y_fija_con_el_nombre_de_hoy()
+    Public Sub Respalda_filas_anual_y_fija_con_el_nombre_de_hoy()
         Assert.Equal({r.strBdAnual & "_Data.MDF", r.strBdAnual & "_Log.LDF"}, r.Contenido(Respaldo.Unidad & "/SierraBDRbd/Cnt/" & r.strHoy))
         Assert.Equal({"BDAct_L_Data.MDF", "BDAct_L_Log.LDF"}, r.Contenido(Respaldo.Unidad & "/SierraBDRbd/Act/" & r.strHoy))
         Assert.Empty(Directory.GetFiles(Respaldo.Unidad & "/SierraBDRbd/Zzz"))
@@ -112,36 +112,36 @@ Public Class TpRbdBakRespaldoTests
     End Sub
 
     <Fact>
-    Public Sub T2_Fila_sin_base_registra_el_error_no_deja_zip_y_sigue_la_siguiente()
+    Public Sub Fila_sin_base_registra_el_error_no_deja_zip_y_sigue_la_siguiente()
         Assert.Equal(1, Lineas_Bitacora(Respaldo.Unidad, "Iniciar - 004 BDAut - "))
         Assert.False(Directory.Exists(Respaldo.Unidad & "/SierraBDRbd/Aut"))
         Assert.True(File.Exists(Respaldo.Unidad & "/SierraBDRbd/Act/" & r.strHoy))
     End Sub
 
     <Fact>
-    Public Sub T2_Si_falla_el_renombre_la_fila_no_queda_marcada()
+    Public Sub Si_falla_el_renombre_la_fila_no_queda_marcada()
         Assert.Empty(r.datBak.Select("BakBak_Cve = '017' AND BakBak_StaRes = '1'"))
     End Sub
 
     <Fact>
-    Public Sub T3_Copia_a_la_carpeta_de_red_y_depura_alli()
+    Public Sub Copia_a_la_carpeta_de_red_y_depura_alli()
         Assert.Equal({r.strHoy}, Directory.GetFiles("/TESTPC/c/SierraBDRbd/Suc/Cnt").Select(Function(f) Path.GetFileName(f)))
     End Sub
 
     <Fact>
-    Public Sub T4_Envia_el_zip_por_correo()
+    Public Sub Envia_el_zip_por_correo()
         Assert.Contains("'To: admin@example.com'" & vbLf & "b'Cc: copia@example.com'" & vbLf & "b'Subject: RP - Respaldo BD Contabilidad - Asunto'", r.strCorreo)
         Assert.Contains("filename=" & r.strHoy, r.strCorreo)
     End Sub
 
     <Fact>
-    Public Sub T5_Conserva_el_zip_de_7_dias_y_borra_el_de_8()
+    Public Sub Conserva_el_zip_de_7_dias_y_borra_el_de_8()
         Assert.True(File.Exists(Respaldo.Unidad & "/SierraBDRbd/Cnt/BK7.zip"))
         Assert.False(File.Exists(Respaldo.Unidad & "/SierraBDRbd/Cnt/BK8.zip"))
     End Sub
 
     <Fact>
-    Public Sub T6_Fila_028_copia_y_envia_el_zip_de_ayer()
+    Public Sub Fila_028_copia_y_envia_el_zip_de_ayer()
         Assert.Equal("028", File.ReadAllText("/TESTPC/c/SierraBDRbd/Pdv/" & r.strAyer))
         Assert.Contains("b'Subject: RP - Respaldo BD Pdv - Asunto'", r.strCorreo)
         Assert.Contains("filename=" & r.strAyer, r.strCorreo)
